@@ -19,12 +19,13 @@ Public Class GalaxyManager
         Omit
     End Enum
     Enum GroupActions '''''''''Possible Values of "GroupAction" Parameter
-        Unset
-        Set_
+        UnSet
+        [Set]
         PartSet
         SystemReset
         AbortSet
         ForceSet
+        GroupNone
     End Enum
     Enum GroupArmStates
         Unset

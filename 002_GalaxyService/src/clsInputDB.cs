@@ -10,6 +10,7 @@ namespace GalaxyService
         public int CtrID;
         public int SocID;
         public int CameraID;
+        public int ObjType;
 
         public void init(int aCtrID, int aNumber, DatabaseAccess ObjDB)
         {
