@@ -1,7 +1,7 @@
 // Stand-in for System.Data.OleDb, which Mono does not implement and whose OLE DB providers
 // (SQL Server, Jet) do not exist here. It holds only the members DatabaseAccess.cs calls and hands
 // each of them on to SQLite through Mono.Data.Sqlite. The connection string's Data Source names the
-// SQLite file; Provider and the other keys are ignored. Parameters bind by position, as OLE DB's
+// SQLite file (a relative name is taken from the program's folder); Provider and the other keys are ignored. Parameters bind by position, as OLE DB's
 // '?' markers do.
 using System.Data.Common;
 using Mono.Data.Sqlite;
@@ -20,7 +20,8 @@ namespace System.Data.OleDb
         {
             DbConnectionStringBuilder keys = new DbConnectionStringBuilder { ConnectionString = connectionString };
             object dataSource;
-            Sqlite = new SqliteConnection(keys.TryGetValue("Data Source", out dataSource) ? "Data Source=" + dataSource : "");
+            // A relative file name is taken from the program's folder.
+            Sqlite = new SqliteConnection(keys.TryGetValue("Data Source", out dataSource) ? "Data Source=" + IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, (string)dataSource) : "");
         }
 
         public ConnectionState State

@@ -259,7 +259,7 @@ namespace GalaxyService
                 string[] strFiles = System.IO.Directory.GetFiles(appPath, "*.nam");
                 foreach (string strFileName in strFiles)
                 {
-                    targetAppName = strFileName.Replace(appPath + "\\", "");
+                    targetAppName = strFileName.Replace(appPath + Path.DirectorySeparatorChar, "");
                     targetAppName = targetAppName.Replace(".nam", "");
                 }
                 
