@@ -523,7 +523,7 @@ namespace GalaxyService
                     clsGlobal.logErr("ShouldCheckForRequests true, dtb.Rows.Count=" + dtb.Rows.Count.ToString(), "");
                     // Stays set until a pass finds no dirty rows, so retries continue until the
                     // queue is empty.
-                    ShouldCheckForRequests = dtb.Rows.Count == 0;
+                    ShouldCheckForRequests = dtb.Rows.Count > 0;
                 }
 
 
