@@ -57,7 +57,7 @@ Public Class ClassSIA
             Dim Ans As String
             Dim LenData As Integer
             Dim WithACK As Boolean
-            Dim Buff(3) As Byte
+            Dim Buff(2) As Byte
             Dim Data2 As String
             While Not StopMe
                 Try
@@ -307,7 +307,8 @@ Public Class ClassSIA
                     While ii <> 0
                         ' Translate data bytes to a ASCII string.
                         DataAC = ""
-                        For ii = 0 To bytes.Length - 1
+                        Dim LastIndex As Integer = ii - 1
+                        For ii = 0 To LastIndex
                             DataAC = DataAC + Ascii(Hex(bytes(ii)))
                         Next
 
