@@ -21,6 +21,9 @@ Public Class ClassSIA
 
             WriteDebug("TCPSia:StopListening ... ")
             StopMe = True
+            ' Closing the listeners ends their blocking accepts and frees the ports.
+            If TcpSia IsNot Nothing Then TcpSia.Stop()
+            If tcpAC IsNot Nothing Then tcpAC.Stop()
         Catch ex As Exception
 
         End Try

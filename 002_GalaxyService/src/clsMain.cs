@@ -708,7 +708,11 @@ namespace GalaxyService
             ReadConfig(clsGlobal.appPath + "\\GalaxyServiceOptions.xml");
 
             // Each call creates a new manager and attaches the handlers again, because <restart>
-            // calls this again.
+            // calls this again. The old manager stops listening first, so the new one gets the ports.
+            if (ObjGalaxy != null)
+            {
+                ObjGalaxy.StopListening();
+            }
             ObjGalaxy = new GalaxyManager(GalaxyIP, GalaxyListeningPort, GalaxyRemoteUserCode, GalaxyTimeout);
 
             ObjGalaxy.SIAEventArrived += new GalaxyManager.SIAEventArrivedEventHandler(ObjGalaxy_SiaEvent);
