@@ -1,8 +1,8 @@
 // Stand-in for System.Data.OleDb, which Mono does not implement and whose OLE DB providers
 // (SQL Server, Jet) do not exist here. It holds only the members DatabaseAccess.cs calls and hands
 // each of them on to SQLite through Mono.Data.Sqlite. The connection string's Data Source names the
-// SQLite file (a relative name is taken from the program's folder); Provider and the other keys are ignored. Parameters bind by position, as OLE DB's
-// '?' markers do.
+// SQLite file (a relative name is taken from the program's folder); Provider and the other keys are
+// ignored. Parameters bind by position, as OLE DB's '?' markers do.
 using System.Data.Common;
 using Mono.Data.Sqlite;
 
