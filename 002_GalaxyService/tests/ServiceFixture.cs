@@ -68,26 +68,31 @@ namespace GalaxyService.Tests
             Panel.Stop();
         }
 
-        public static DataTable Rows(string sql)
+        /// <summary>Runs the SQL with the values bound to its '?' markers, in order.</summary>
+        public static DataTable Rows(string sql, params object[] values)
         {
             using (SqliteConnection c = new SqliteConnection("Data Source=" + Path.Combine(Folder, "GalaxyService.db")))
             using (SqliteDataAdapter a = new SqliteDataAdapter(sql, c))
             {
+                foreach (object value in values)
+                {
+                    a.SelectCommand.Parameters.Add(new SqliteParameter { Value = value });
+                }
                 DataTable dt = new DataTable();
                 a.Fill(dt);
                 return dt;
             }
         }
 
-        public static object Scalar(string sql)
+        public static object Scalar(string sql, params object[] values)
         {
-            DataTable dt = Rows(sql);
+            DataTable dt = Rows(sql, values);
             return dt.Rows.Count == 0 ? null : dt.Rows[0][0];
         }
 
-        public static void Execute(string sql)
+        public static void Execute(string sql, params object[] values)
         {
-            Rows(sql);
+            Rows(sql, values);
         }
 
         public static bool WaitFor(Func<bool> condition, int milliseconds = 10000)

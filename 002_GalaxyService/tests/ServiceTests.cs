@@ -19,20 +19,20 @@ namespace GalaxyService.Tests
             f = fixture;
         }
 
-        private static long Insert(string table, string columns, string values)
+        private static long Insert(string table, string columns, params object[] values)
         {
-            Execute("insert into " + table + " (" + columns + ") values (" + values + ")");
+            Execute("insert into " + table + " (" + columns + ") values (" + string.Join(", ", values.Select(v => "?")) + ")", values);
             return (long)Scalar("select max(ID) from " + table);
         }
 
         private static long Request(int mainObjNum, int objType, int cmdType, int secObjNum, long secObjID = 0)
         {
-            return Insert("ObjSync", "ctlID, Dirty, mainObjNum, ObjType, cmdType, secObjNum, secObjID", "1, 1, " + mainObjNum + ", " + objType + ", " + cmdType + ", " + secObjNum + ", " + secObjID);
+            return Insert("ObjSync", "ctlID, Dirty, mainObjNum, ObjType, cmdType, secObjNum, secObjID", 1, 1, mainObjNum, objType, cmdType, secObjNum, secObjID);
         }
 
         private static DataRow Sync(long id)
         {
-            return Rows("select Dirty, lastRes from ObjSync where ID = " + id).Rows[0];
+            return Rows("select Dirty, lastRes from ObjSync where ID = ?", id).Rows[0];
         }
 
         [Fact]
@@ -64,7 +64,7 @@ namespace GalaxyService.Tests
                 Func<int, DataRow> row = type =>
                 {
                     DataRow r = null;
-                    WaitFor(() => (r = Rows("select * from LOG_TEMP where ID > " + last + " and Trn_Type = " + type).Rows.Cast<DataRow>().FirstOrDefault()) != null);
+                    WaitFor(() => (r = Rows("select * from LOG_TEMP where ID > ? and Trn_Type = ?", last, type).Rows.Cast<DataRow>().FirstOrDefault()) != null);
                     return r;
                 };
 
@@ -120,7 +120,7 @@ namespace GalaxyService.Tests
             long tries = Log().Split('\n').Count(l => l.Contains("ControlGroup(Set, 20) res=False"));
             Assert.True(WaitFor(() => Log().Split('\n').Count(l => l.Contains("ControlGroup(Set, 20) res=False")) > tries));
             Assert.Equal(1L, Sync(refused)["Dirty"]);
-            Execute("delete from ObjSync where ID = " + refused);
+            Execute("delete from ObjSync where ID = ?", refused);
         }
 
         [Fact]
@@ -129,14 +129,14 @@ namespace GalaxyService.Tests
             GalaxyManager panel = f.Panel.Manager();
             panel.ControlZone(GalaxyManager.ZoneActions.Omit, 1004);
             panel.ControlZone(GalaxyManager.ZoneActions.Omit, 1005);
-            long noChange = Insert("WP", "Soc, NoChange", "1, 1");
-            long other = Insert("WP", "Soc, NoChange", "1, 0");
-            long blocked = Insert("Input", "Name, Num, Controller, Soc, Actual_mode", "'Blocked', 1003, 1, 1, 8");
-            long armed = Insert("Input", "Name, Num, Controller, Soc, Actual_mode", "'Armed', 1004, 1, 1, 9");
-            long always = Insert("Input", "Name, Num, Controller, Soc, Actual_mode", "'Always', 1005, 1, 1, 0");
-            long planned = Insert("Input", "Name, Num, Controller, Soc, Actual_mode", "'Planned', 1006, 1, 1, 0");
-            Insert("Alarm", "Input, WP", always + ", " + noChange);
-            Insert("Alarm", "Input, WP", planned + ", " + other);
+            long noChange = Insert("WP", "Soc, NoChange", 1, 1);
+            long other = Insert("WP", "Soc, NoChange", 1, 0);
+            long blocked = Insert("Input", "Name, Num, Controller, Soc, Actual_mode", "Blocked", 1003, 1, 1, 8);
+            long armed = Insert("Input", "Name, Num, Controller, Soc, Actual_mode", "Armed", 1004, 1, 1, 9);
+            long always = Insert("Input", "Name, Num, Controller, Soc, Actual_mode", "Always", 1005, 1, 1, 0);
+            long planned = Insert("Input", "Name, Num, Controller, Soc, Actual_mode", "Planned", 1006, 1, 1, 0);
+            Insert("Alarm", "Input, WP", always, noChange);
+            Insert("Alarm", "Input, WP", planned, other);
 
             long[] rows = new[] { blocked, armed, always, planned }.Select(input => Request(1, 0, 0, 0, input)).ToArray();
             long invalid = Request(1, 1, 1, 1160);
@@ -201,7 +201,7 @@ namespace GalaxyService.Tests
         public void LosingThePanelGivesOneEventAndItsReturnAnother()
         {
             long last = Convert.ToInt64(Scalar("select ifnull(max(ID), 0) from LOG_TEMP"));
-            Func<int, long> count = type => (long)Scalar("select count(*) from LOG_TEMP where ID > " + last + " and Trn_Type = " + type);
+            Func<int, long> count = type => (long)Scalar("select count(*) from LOG_TEMP where ID > ? and Trn_Type = ?", last, type);
             using (MessageClient client = new MessageClient())
             {
                 // Each <doSync> brings a tick forward; every second tick checks the panel.
