@@ -317,9 +317,8 @@ Public Class GalaxyManager
         Dim Result As String = ""
         St = SendFreeQuery("COR1000")
         If Mid(St, 1, 8) = "COR1000*" And Len(St) > 8 Then
-            ' Takes characters 9 to Len-1 and leaves out the last, so a 12-character reply gives
-            ' three.
-            For i As Integer = 1 To Len(St) - 9
+            ' Takes characters 9 to Len, so a 12-character reply gives four.
+            For i As Integer = 1 To Len(St) - 8
                 Result &= StrReverse(Binaire(Ascii2Hex(Mid(St, 8 + i, 1))))
             Next
         End If

@@ -11,7 +11,9 @@ Module modGlobal
     Public Const Attente As Double = 0.5
     Public Const AttenteMin As Double = 0.1
 
-    Declare Sub OutputDebugString Lib "kernel32" Alias "OutputDebugStringA" (ByVal lpBuffer As String)
+    ' The text goes in only: a plain ByVal String here would also be copied back, and that copy
+    ' loses characters beyond ASCII where the ANSI strings are UTF-8 (Mono).
+    Declare Sub OutputDebugString Lib "kernel32" Alias "OutputDebugStringA" (<Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.LPStr)> ByVal lpBuffer As String)
 
     Public Encrypt As Boolean = False : Public EncryptionPassword As String = ""
     Private appPath As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location)

@@ -114,8 +114,7 @@ namespace GalaxyPanel
             }
             if (command == "COR1000")
             {
-                // The library leaves out the last character.
-                return command + "*" + Flags(OutputOn, 0, Outputs) + "\0";
+                return command + "*" + Flags(OutputOn, 0, Outputs);
             }
 
             string[] parts = command.Split('*');
