@@ -160,8 +160,10 @@ Module modGlobal
                 Case "f" : Hex2Dec = 15
                 ' Longer strings are split as 16 times the value of all but the last digit, plus
                 ' the last digit. Example "1F" = 16*1 + 15 = 31. An empty string makes Mid throw,
-                ' so it is logged and gives 0.
-                Case Else : Hex2Dec = 16 * Hex2Dec(Mid(H, 1, Len(H) - 1)) + Hex2Dec(Mid(H, Len(H), 1))
+                ' so it is logged and gives 0. A single character that is not a hex digit gives 0.
+                Case Else
+                    If Len(H) = 1 Then Return 0
+                    Hex2Dec = 16 * Hex2Dec(Mid(H, 1, Len(H) - 1)) + Hex2Dec(Mid(H, Len(H), 1))
             End Select
         Catch ex As Exception
             WriteExceptiontoLog(ex, "modglobal:Hex2Dec", 0)
@@ -268,8 +270,11 @@ Module modGlobal
                 Case "F" : Binaire = "1111"
                 Case " " : Binaire = ""
                 ' Splits off the last digit and recurses, so "1F" gives "00011111". Spaces map to
-                ' "", so a spaced string such as "0A 1B" gives 16 bits.
-                Case Else : Binaire = Binaire(Mid(s, 1, Len(s) - 1)) & Binaire(Mid(s, Len(s), 1))
+                ' "", so a spaced string such as "0A 1B" gives 16 bits. Any other single character
+                ' gives "" too.
+                Case Else
+                    If Len(s) = 1 Then Return ""
+                    Binaire = Binaire(Mid(s, 1, Len(s) - 1)) & Binaire(Mid(s, Len(s), 1))
             End Select
         Catch ex As Exception
             WriteExceptiontoLog(ex, "modglobal:Binaire", 0)

@@ -7,8 +7,10 @@ Public Class ModGlobalTests
         Assert.Equal(31.0, Hex2Dec("1F"))
         Assert.Equal(255.0, Hex2Dec("ff"))
         Assert.Equal(0.0, Hex2Dec("")) ' logged, not thrown
+        Assert.Equal(0.0, Hex2Dec("G"))
         Assert.Equal("00011111", Binaire("1F"))
         Assert.Equal("0000101000011011", Binaire("0A 1B"))
+        Assert.Equal("", Binaire("G"))
         Assert.Equal("F", Hexa("1111"))
         Assert.Equal("", Hexa("111"))
     End Sub
