@@ -134,7 +134,7 @@ Public Class ClassSIA
             Dim dataw() As Byte
             'Prepare Binary Commande
             Cmd = Ascii2Hex(Command)
-            Header = "01" & Right(zero(Binaire(Len(Command) - 1), 8), 6)
+            Header = "01" & Right(zero(Binaire(Hex(Len(Command) - 1)), 8), 6)
             Header = Hexa(Mid(Header, 1, 4)) & Hexa(Mid(Header, 5, 4))
             Cmd = zero(Header, 2) & Cmd
             Cmd = Replace(Cmd, " ", "")

@@ -85,6 +85,13 @@ Public Class GalaxyManagerTests
     End Sub
 
     <Fact>
+    Public Sub FreeQueriesReachThePanelWhole()
+        ' The frame's header holds the length less one in hex: 11 characters and more too.
+        Panel.Manager().SendFreeQuery("XZS1001*0123")
+        Assert.True(Panel.Got("XZS1001*0123"))
+    End Sub
+
+    <Fact>
     Public Sub OutputsAreSwitchedTogether()
         Dim m As GalaxyManager = Panel.Manager()
         Assert.True(m.ControlAllOutputs(True))
