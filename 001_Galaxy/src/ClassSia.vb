@@ -53,7 +53,7 @@ Public Class ClassSIA
             ' Buffer for reading data
             Dim bytes As Byte() = New [Byte](1024) {}
 
-            Dim client As TcpClient
+            Dim client As TcpClient = Nothing
             Dim ii As Integer
             Dim stream As NetworkStream
             Dim SMCode As String
@@ -103,6 +103,7 @@ Public Class ClassSIA
                     client.Close()
                 Catch ex As Exception
                     WriteDebug("TCPSia:ErrorHandler Exception " & ex.ToString)
+                    If client IsNot Nothing Then client.Close()
                 End Try
             End While
         Catch ex As Exception
@@ -124,6 +125,7 @@ Public Class ClassSIA
     Public Function SendAsciiCommand(ByVal GalaxyIP As String, ByVal Command As String, ByRef mAnswerHex As String, Optional ByVal Timeout As Long = 5000) As String
         Dim bytes As Byte()
         Dim Ans As String
+        Dim client As System.Net.Sockets.TcpClient = Nothing
 
         Try
 
@@ -143,7 +145,7 @@ Public Class ClassSIA
             Cmd = Cmd & CRC(Cmd)
             WriteDebug("SAC: Send Hex with Header/CRC: " & Cmd)
             dataw = FillBytes(Cmd)
-            Dim client As New System.Net.Sockets.TcpClient()
+            client = New System.Net.Sockets.TcpClient()
             Dim asyncResult As IAsyncResult = client.BeginConnect(GalaxyIP, 10005, Nothing, Nothing)
 
             Dim successful As WaitHandle = asyncResult.AsyncWaitHandle
@@ -184,6 +186,7 @@ Public Class ClassSIA
             Return Ans
         Catch ex As Exception
             WriteDebug("SAC:Exception  " & ex.ToString)
+            If client IsNot Nothing Then client.Close()
             Return ""
         End Try
     End Function
@@ -322,9 +325,12 @@ Public Class ClassSIA
                     End While
                     ' Perform a blocking call to close socket.
                     clientPC.Close()
+                    streamPC = Nothing
 
                 Catch ex As Exception
                     WriteDebug(" tcpAC:ErrorHandler Exception " & ex.ToString)
+                    If clientPC IsNot Nothing Then clientPC.Close()
+                    streamPC = Nothing
                 End Try
             End While
         Catch ex As Exception
