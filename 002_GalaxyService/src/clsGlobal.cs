@@ -108,11 +108,12 @@ namespace GalaxyService
                 var j = oConnectString.IndexOf(";", (myPos));
                 if (j >-1)
                 {
-                    // Removes from the token through its ending ';'. If no ';' follows, the string
-                    // comes back unchanged.
+                    // Removes from the token through its ending ';'. If no ';' follows, the token
+                    // is the last entry and is removed to the end.
                     return oConnectString.Remove(myPos, j - myPos + 1);
                     
                 }
+                return oConnectString.Remove(myPos);
             }
             return oConnectString;
         }

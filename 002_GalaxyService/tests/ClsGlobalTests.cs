@@ -16,7 +16,8 @@ namespace GalaxyService.Tests
             Assert.Equal("NE", clsGlobal.getToken("Data Source=SRV", "DATA SOURCE")); // no ending ';'
 
             Assert.Equal("Data Source=SRV; Initial Catalog = AC ;", clsGlobal.removeToken(cs, "PROVIDER"));
-            Assert.Equal("Data Source=SRV", clsGlobal.removeToken("Data Source=SRV", "DATA SOURCE"));
+            // The last entry needs no ';' of its own, so its password is gone before the log.
+            Assert.Equal("Data Source=SRV;", clsGlobal.removeToken("Data Source=SRV;Password=pw", "PASSWORD"));
         }
 
         [Fact]
