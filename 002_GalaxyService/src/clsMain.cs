@@ -434,56 +434,66 @@ namespace GalaxyService
 
             int nbFailedRequests = 0;
 
-            if (!Initialized)
+            try
             {
-                Initialized = InitializeGalaxyfromDB();
-            }
-            else
-            {
-                if (Pending.Count > 0)
+                if (!Initialized)
                 {
-                    QueueStruct Item = (QueueStruct)Pending.Dequeue();
-                    switch (Item.Type)
+                    Initialized = InitializeGalaxyfromDB();
+                }
+                else
+                {
+                    if (Pending.Count > 0)
                     {
-                        case 1: // Group Status
-                            {
-                                RefreshGroupAlarmStatus(Item.Arg);
-                            }
-                            break;
-                        case 2:
-                            {
-                                UpdateNetwork(Item.Arg.ToString());
-                            }
-                            break;
+                        QueueStruct Item = (QueueStruct)Pending.Dequeue();
+                        switch (Item.Type)
+                        {
+                            case 1: // Group Status
+                                {
+                                    RefreshGroupAlarmStatus(Item.Arg);
+                                }
+                                break;
+                            case 2:
+                                {
+                                    UpdateNetwork(Item.Arg.ToString());
+                                }
+                                break;
+                        }
+
+                        // Gives the panel a pause between the queued item and the next command.
+                        Thread.Sleep(500);
+                    }
+                
+
+                    nbFailedRequests = CheckForRequests();
+                
+                    if (num == 1)
+                    {
+                        // to avoid that this block doesn't exec at the same time than the last one
+
+                        CheckCommunication();
                     }
 
-                    // Gives the panel a pause between the queued item and the next command.
-                    Thread.Sleep(500);
-                }
-                
-
-                nbFailedRequests = CheckForRequests();
-                
-                if (num == 1)
-                {
-                    // to avoid that this block doesn't exec at the same time than the last one
-
-                    CheckCommunication();
-                }
-
-                num++;
-                if (num == 2)
-                {
-                    num = 0;
+                    num++;
+                    if (num == 2)
+                    {
+                        num = 0;
+                    }
                 }
             }
-
-            Timer1.Enabled = false;
-            // Any pending work, failed request or unfinished sync gives a fast retry at
-            // RetryInterval (default 5000 ms); otherwise the next tick comes after 30 s.
-            Timer1.Interval = (Pending.Count > 0 || nbFailedRequests > 0 || ShouldCheckForRequests) ? RetryInterval : 30000;
-            Timer1.Enabled = true;
-            DuringTimer1Tick = false;
+            catch (Exception exc)
+            {
+                clsGlobal.logErr("ERROR Timer1Tick", exc.Message);
+            }
+            finally
+            {
+                // The timer is started again even when the tick failed, so polling goes on.
+                Timer1.Enabled = false;
+                // Any pending work, failed request or unfinished sync gives a fast retry at
+                // RetryInterval (default 5000 ms); otherwise the next tick comes after 30 s.
+                Timer1.Interval = (Pending.Count > 0 || nbFailedRequests > 0 || ShouldCheckForRequests) ? RetryInterval : 30000;
+                Timer1.Enabled = true;
+                DuringTimer1Tick = false;
+            }
         }
         #endregion
 
