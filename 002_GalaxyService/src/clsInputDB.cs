@@ -35,6 +35,8 @@ namespace GalaxyService
             if (ID == 0)
             {
                 Name = "Unknown Input " + aNumber.ToString();
+                Number = aNumber;
+                CtrID = aCtrID;
                 SocID = 1;
                 CameraID = 0;
             }

@@ -543,6 +543,8 @@ namespace GalaxyService
                     // changed again in the meantime, it stays dirty and is carried out again on
                     // the next pass.
                     int refDirty = clsGlobal.oTi(dtr["dirty"]);
+                    // A row of no known object type is not carried out, so it is not cleared.
+                    bRes = false;
 
                     if (clsGlobal.oTi(dtr["mainObjNum"]) == 1) // ZONE
                     {
@@ -598,11 +600,12 @@ namespace GalaxyService
                         }
 
                         
-                        // A zone the panel does not accept is marked done with result 0. The
-                        // command below is still sent for it.
+                        // A zone the panel does not accept is marked done with result 0, and no
+                        // command is sent for it.
                         if (!ObjGalaxy.VerifyZoneID(ZoneID))
                         {
                             ObjDB.ExecuteQuery("Update [ObjSync] Set dirty =0, lastRes=0, lastUpdateDate=" + ObjDB.getDateString(DateTime.Now) + " Where ID = " + dtr["ID"].ToString() + " and dirty = " + refDirty.ToString());
+                            continue;
                         }
 
                         bRes = ObjGalaxy.ControlZone(ZoneAction, ZoneID);
@@ -872,7 +875,10 @@ namespace GalaxyService
             try
             {
                 XmlDocument oXmlDoc = new XmlDocument();
-                oXmlDoc.Load(new XmlTextReader(cfgFile) { DtdProcessing = DtdProcessing.Prohibit });
+                using (XmlTextReader oReader = new XmlTextReader(cfgFile) { DtdProcessing = DtdProcessing.Prohibit })
+                {
+                    oXmlDoc.Load(oReader);
+                }
 
                 XmlNodeList NodeList = oXmlDoc.DocumentElement.ChildNodes;
                 foreach (XmlNode c in NodeList)
