@@ -53,7 +53,7 @@ namespace GalaxyService
         /// Counts 0,1,0,1 across initialized ticks, so CheckCommunication runs on every second tick
         /// only.
         /// </summary>
-        private int num;
+        private int TickParity;
         private System.Timers.Timer Timer1;
         /// <summary>
         /// Raised by a &lt;doSync&gt; message, then kept true while the ObjSync query still returns
@@ -104,7 +104,7 @@ namespace GalaxyService
             // no tick can run during the first initialization.
             Initialized = InitializeGalaxyfromDB();
 
-            Timer1.Interval = Convert.ToDouble(30000);
+            Timer1.Interval = 30000;
             Timer1.Start();
 
         }
@@ -466,17 +466,17 @@ namespace GalaxyService
 
                     nbFailedRequests = CheckForRequests();
                 
-                    if (num == 1)
+                    if (TickParity == 1)
                     {
                         // to avoid that this block doesn't exec at the same time than the last one
 
                         CheckCommunication();
                     }
 
-                    num++;
-                    if (num == 2)
+                    TickParity++;
+                    if (TickParity == 2)
                     {
-                        num = 0;
+                        TickParity = 0;
                     }
                 }
             }
@@ -955,17 +955,17 @@ namespace GalaxyService
         /// </summary>
         private string GetLocalIPAddress()
         {
-            string ipList = string.Empty;
+            string ipAddress = string.Empty;
             IPHostEntry host = Dns.GetHostEntry(Dns.GetHostName());
             foreach (IPAddress ip in host.AddressList)
             {
-                if (ip.AddressFamily.ToString() == "InterNetwork")
+                if (ip.AddressFamily == AddressFamily.InterNetwork)
                 {
-                    ipList = ip.ToString();
+                    ipAddress = ip.ToString();
                     break;
                 }
             }
-            return ipList;
+            return ipAddress;
         }
         #endregion
 
@@ -1020,15 +1020,15 @@ namespace GalaxyService
         private void StartUpZones()
         {
 
-            string OmitedStr = ObjGalaxy.GetZonesOmittedState1_256();
-            if (OmitedStr.Length > 255)
+            string OmittedStr = ObjGalaxy.GetZonesOmittedState1_256();
+            if (OmittedStr.Length > 255)
             {
-                OmitedStr += ObjGalaxy.GetZonesOmittedState257_512();
+                OmittedStr += ObjGalaxy.GetZonesOmittedState257_512();
             }
 
-            for (int i = 1; i <= OmitedStr.Length; i++)
+            for (int i = 1; i <= OmittedStr.Length; i++)
             {
-                ObjDB.UpdateZoneOmitted(OmitedStr.Substring(i - 1, 1), Galaxy_DB_ID, ZoneIndex2Number(i));
+                ObjDB.UpdateZoneOmitted(OmittedStr.Substring(i - 1, 1), Galaxy_DB_ID, ZoneIndex2Number(i));
             }
 
             ObjGalaxy.SendMsgAC("<doSyncInputStat>");
@@ -1067,7 +1067,7 @@ namespace GalaxyService
             }
 
 
-            bool StillListening = false;
+            bool CommunicationLost = false;
 
             try
             {
@@ -1076,22 +1076,17 @@ namespace GalaxyService
                 {
                     // With this firmware setting, a MinValue date counts as a lost connection.
                     // Otherwise a failed one-time login does.
-                    DateTime myDate = ObjGalaxy.GetTimeDate();
-
-                    StillListening = myDate == DateTime.MinValue;
+                    CommunicationLost = ObjGalaxy.GetTimeDate() == DateTime.MinValue;
                 }
                 else
                 {
-                    bool bRes;
-                    bRes = ObjGalaxy.OneTimeLoginUser(GalaxyPollingTimeout);
-
-                    StillListening = !bRes;
+                    CommunicationLost = !ObjGalaxy.OneTimeLoginUser(GalaxyPollingTimeout);
                 }
 
             }
             finally
             {
-                if (StillListening)
+                if (CommunicationLost)
                 {
                     if (!ComErrorRaised)
                     {
