@@ -42,7 +42,7 @@ namespace GalaxyService
 
         public static double DateDiff(DateTime fromDate, DateTime toDate)
         {
-            return Math.Abs(Convert.ToDouble((toDate.Subtract(fromDate)).TotalSeconds));
+            return Math.Abs(toDate.Subtract(fromDate).TotalSeconds);
         }
 
         public static bool executeNonQuery(string oStrSql)
@@ -70,25 +70,21 @@ namespace GalaxyService
 
         public static string getToken(string oConnectString, string oToken)
         {
-
-            var myString = String.Empty;
             // Only the connection string is upper-cased, so oToken must be passed in upper case.
             var myPos = oConnectString.ToUpper().IndexOf(oToken);
 
             if (myPos > -1)
             {
-                var i = oConnectString.IndexOf("=", (myPos));
+                var i = oConnectString.IndexOf("=", myPos);
                 if (i > -1)
                 {
-                    var j = oConnectString.IndexOf(";", (i));
+                    var j = oConnectString.IndexOf(";", i);
                     if (j > -1)
                     {
                         // Takes the text between the first '=' after the token and the next ';',
                         // trims it, and removes doubled quotes. For "Data Source=SRV;" this gives
                         // "SRV".
-                        myString = oConnectString.Substring(i + 1, j - i).Replace(";", String.Empty).Trim().Replace("\"\"", String.Empty);
-
-                        return myString;
+                        return oConnectString.Substring(i + 1, j - i).Replace(";", String.Empty).Trim().Replace("\"\"", String.Empty);
                     }
                 }
             }
@@ -99,19 +95,16 @@ namespace GalaxyService
 
         public static string removeToken(string oConnectString, string oToken)
         {
-
-            var myString = String.Empty;
             var myPos = oConnectString.ToUpper().IndexOf(oToken);
 
             if (myPos >-1)
             {
-                var j = oConnectString.IndexOf(";", (myPos));
+                var j = oConnectString.IndexOf(";", myPos);
                 if (j >-1)
                 {
                     // Removes from the token through its ending ';'. If no ';' follows, the token
                     // is the last entry and is removed to the end.
                     return oConnectString.Remove(myPos, j - myPos + 1);
-                    
                 }
                 return oConnectString.Remove(myPos);
             }
@@ -176,8 +169,7 @@ namespace GalaxyService
         {
             try
             {
-                string strPath = string.Empty;
-                strPath = appPath + "\\Log";
+                string strPath = appPath + "\\Log";
 
                 if (!Directory.Exists(strPath))
                 {
@@ -193,24 +185,16 @@ namespace GalaxyService
                 {
                     using (StreamWriter objStreamWriter = new StreamWriter(strPath, true))
                     {
-                        string strValue = string.Empty;
-                        strValue = DateTime.Now.ToString() + " " + strMain + " -- " + strSecondary;
-                        objStreamWriter.WriteLine(strValue);
+                        objStreamWriter.WriteLine(DateTime.Now.ToString() + " " + strMain + " -- " + strSecondary);
                     }
                     return;
                 }
 
                 using (StreamWriter objStreamWriter = new StreamWriter(strPath))
                 {
-                    string strValue = string.Empty;
-                    strValue = DateTime.Now.ToString();
-                    objStreamWriter.WriteLine(strValue);
-
-                    strValue = "GalaxyServiceLog" + " ver:" + Assembly.GetExecutingAssembly().GetName().Version.ToString();
-                    objStreamWriter.WriteLine(strValue);
-
-                    strValue = DateTime.Now.ToString() + " " + strMain + " -- " + strSecondary;
-                    objStreamWriter.WriteLine(strValue);
+                    objStreamWriter.WriteLine(DateTime.Now.ToString());
+                    objStreamWriter.WriteLine("GalaxyServiceLog" + " ver:" + Assembly.GetExecutingAssembly().GetName().Version.ToString());
+                    objStreamWriter.WriteLine(DateTime.Now.ToString() + " " + strMain + " -- " + strSecondary);
                 }
 
             }
