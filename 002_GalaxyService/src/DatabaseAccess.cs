@@ -2,8 +2,6 @@ using System;
 using System.Threading;
 using System.Data;
 using System.Data.OleDb;
-using System.Data.Sql;
-using System.Data.SqlClient;
 
 using JRO;
 using ADODB;
@@ -184,7 +182,7 @@ namespace GalaxyService
         public string getDateString(DateTime d)
         {
             string dFormat = "";
-            if (clsGlobal.dbTypeID == (clsGlobal.oTi(clsGlobal.DBType.Mdb)))
+            if (clsGlobal.dbTypeID == (int)clsGlobal.DBType.Mdb)
             {
                 // The escaped slashes keep the current culture's date separator from replacing
                 // "/".
@@ -201,56 +199,48 @@ namespace GalaxyService
 
         public void UpdateZoneOmitted(string Status, int ControllerID, int InputNumber)
         {
-            string strSqlStatement = "";
             // Status "1" sets mode 8. Any other value, including null, sets mode 9.
             string newMode = Status == "1" ? "8" : "9";
 
-            strSqlStatement = "UPDATE [Input] SET [Actual_mode] = " + newMode + " WHERE Controller = " + ControllerID.ToString() + " and Num = " + InputNumber.ToString();
+            string strSqlStatement = "UPDATE [Input] SET [Actual_mode] = " + newMode + " WHERE Controller = " + ControllerID.ToString() + " and Num = " + InputNumber.ToString();
             ExecuteQuery(strSqlStatement);
         }
 
         public void UpdateGroupStates(string ArmStatus, string AlarmStatus, int TableID)
         {
-            string strSqlStatement = "";
             string _dt = getDateString(DateTime.Now);
 
             // Each update adds one to Dirty, so readers can see that the row changed.
-            strSqlStatement = "UPDATE [ExternalGroupStatus] SET [updateDate] = " + _dt + ", [ArmStatus] = ?,[AlarmStatus] = ? ,[Dirty] = ([Dirty] +1) WHERE ID = " + TableID;
+            string strSqlStatement = "UPDATE [ExternalGroupStatus] SET [updateDate] = " + _dt + ", [ArmStatus] = ?,[AlarmStatus] = ? ,[Dirty] = ([Dirty] +1) WHERE ID = " + TableID;
             ExecuteQuery(strSqlStatement, new object[] { ArmStatus, AlarmStatus });
         }
 
         public void InsertGroupStates(Int32 ControllerID, Int32 GroupID, string ArmStatus, string AlarmStatus)
         {
-            string strSqlStatement = "";
             string _dt = getDateString(DateTime.Now);
-
 
             // The group number is also written as the Name text. The new row starts with Dirty =
             // 1.
-            strSqlStatement = "INSERT INTO [ExternalGroupStatus] ([creationDate],[updateDate],[ControllerID], [GroupID], [Type],[Name] ,[Descr] ,[ArmStatus] ,[AlarmStatus] ,[Dirty]) VALUES (" +_dt + ", " +_dt + ", " + ControllerID + ", "+ GroupID + ", 1, '" + GroupID + "', '', ?, ? ,1 )";
+            string strSqlStatement = "INSERT INTO [ExternalGroupStatus] ([creationDate],[updateDate],[ControllerID], [GroupID], [Type],[Name] ,[Descr] ,[ArmStatus] ,[AlarmStatus] ,[Dirty]) VALUES (" +_dt + ", " +_dt + ", " + ControllerID + ", "+ GroupID + ", 1, '" + GroupID + "', '', ?, ? ,1 )";
             ExecuteQuery(strSqlStatement, new object[] { ArmStatus, AlarmStatus });
         }
 
         public void UpdateGroupArmStatus(Int32 ControllerID, Int32 GroupID, Galaxy.GalaxyManager.GroupActions ArmStatus)
         {
-            string strSqlStatement = "";
-            int _ArmStatus = (int)ArmStatus;
             // GroupID 0 leaves out the group filter, so every group of the controller gets the new
             // arm status.
             string groupFilter = GroupID == 0 ? "" : " AND GroupID = " + GroupID;
 
             string _dt = getDateString(DateTime.Now);
-            strSqlStatement = "UPDATE [ExternalGroupStatus] SET [updateDate] = " + _dt + ", [ArmStatus] = " + _ArmStatus + " ,[Dirty] = ([Dirty] +1) WHERE ControllerID = " + ControllerID + groupFilter;
+            string strSqlStatement = "UPDATE [ExternalGroupStatus] SET [updateDate] = " + _dt + ", [ArmStatus] = " + (int)ArmStatus + " ,[Dirty] = ([Dirty] +1) WHERE ControllerID = " + ControllerID + groupFilter;
             
             ExecuteQuery(strSqlStatement);
         }
 
         public void UpdateGroupAlarmStatus(Int32 ControllerID, Int32 GroupID, string AlarmStatus)
         {
-            string strSqlStatement = "";
-            
             string _dt = getDateString(DateTime.Now);
-            strSqlStatement = "UPDATE [ExternalGroupStatus] SET [updateDate] = " + _dt + ", [AlarmStatus] = ? ,[Dirty] = ([Dirty] +1) WHERE ControllerID = " + ControllerID + " AND GroupID = "+ GroupID;
+            string strSqlStatement = "UPDATE [ExternalGroupStatus] SET [updateDate] = " + _dt + ", [AlarmStatus] = ? ,[Dirty] = ([Dirty] +1) WHERE ControllerID = " + ControllerID + " AND GroupID = "+ GroupID;
                       
             ExecuteQuery(strSqlStatement, new object[] { AlarmStatus });
         }        
