@@ -82,17 +82,17 @@ namespace GalaxyService
                 string strServiceName = "GalaxyService";
 
                 string[] strArr = Environment.GetCommandLineArgs();
-                string strID2value = "/serviceName";
+                string serviceNameSwitch = "/serviceName";
                 for (int intCmd = 1; intCmd < strArr.Length; intCmd++)
                 {
                    
-                    if (strArr[intCmd].ToUpper().Contains(strID2value.ToUpper()))
+                    if (strArr[intCmd].ToUpper().Contains(serviceNameSwitch.ToUpper()))
                     {
-                        int x = strArr[intCmd].ToUpper().IndexOf(strID2value.ToUpper());
+                        int x = strArr[intCmd].ToUpper().IndexOf(serviceNameSwitch.ToUpper());
                         if (x > -1)
                         {
                             // Every '=' after the switch is removed, not only the first.
-                            strServiceName = strArr[intCmd].Substring(x + strID2value.Length).Replace("=", "");
+                            strServiceName = strArr[intCmd].Substring(x + serviceNameSwitch.Length).Replace("=", "");
                         }
                     }
                     
