@@ -57,11 +57,10 @@ Public Class ClassSIA
             Dim ii As Integer
             Dim stream As NetworkStream
             Dim SMCode As String
-            Dim Ans As String
             Dim LenData As Integer
             Dim WithACK As Boolean
             Dim Buff(2) As Byte
-            Dim Data2 As String
+            Dim DataSia As String
             While Not StopMe
                 Try
                     WriteDebug(Now & " TCPSia:Waiting for a connection on port " & port & " ... ")
@@ -78,7 +77,6 @@ Public Class ClassSIA
                         SMCode = Binaire(SMCode)
                         WithACK = (Mid(SMCode, 2, 1) = "1")
                         LenData = Hex2Dec(Hexa("00" & Mid(SMCode, 3, 2)) & Hexa(Mid(SMCode, 5, 4)))
-                        Ans = bytes(1).ToString
 
                         If WithACK Then
                             Buff(0) = &H40
@@ -87,13 +85,13 @@ Public Class ClassSIA
                             stream.Write(Buff, 0, Buff.Length)
                         End If
                         If LenData > 0 Then
-                            Data2 = ""
+                            DataSia = ""
                             Dim LastIndex As Integer = Math.Min(LenData + 2, Math.Min(ii, bytes.Length) - 1)
                             For ii = 0 To LastIndex
-                                Data2 = Data2 + Ascii(Hex(bytes(ii)))
+                                DataSia = DataSia + Ascii(Hex(bytes(ii)))
                             Next
-                            WriteDebug("Receive Data: " & Data2)
-                            RaiseEvent DataArrived(Mid(Data2, 2, Len(Data2) - 2))
+                            WriteDebug("Receive Data: " & DataSia)
+                            RaiseEvent DataArrived(Mid(DataSia, 2, Len(DataSia) - 2))
                         End If
                         If StopMe Then Exit While
                         ' Performs a blocking call to receive requests.
@@ -115,10 +113,7 @@ Public Class ClassSIA
     End Sub
     Private Sub WriteDebug(ByVal St As String)
         If Not St.Contains("XTD*") Then
-            Dim s As String
-
-            s = Now & " " & St & vbNewLine
-            OutputDebugString(s)
+            OutputDebugString(Now & " " & St & vbNewLine)
         End If
         WriteDebugLog(St)
     End Sub
@@ -146,12 +141,12 @@ Public Class ClassSIA
             WriteDebug("SAC: Send Hex with Header/CRC: " & Cmd)
             dataw = FillBytes(Cmd)
             client = New System.Net.Sockets.TcpClient()
-            Dim asyncResult As IAsyncResult = client.BeginConnect(GalaxyIP, 10005, Nothing, Nothing)
+            Dim asyncResult As IAsyncResult = client.BeginConnect(GalaxyIP, GalaxyManager.myCommandPort, Nothing, Nothing)
 
-            Dim successful As WaitHandle = asyncResult.AsyncWaitHandle
+            Dim waitHandle As WaitHandle = asyncResult.AsyncWaitHandle
 
             Try
-                If Not asyncResult.AsyncWaitHandle.WaitOne(TimeSpan.FromMilliseconds(Timeout), False) Then
+                If Not waitHandle.WaitOne(TimeSpan.FromMilliseconds(Timeout), False) Then
                     client.Close()
                     WriteDebug("SAC:TimeoutException while connecting to " & GalaxyIP & " after " & Timeout & "ms")
                     Return ""
@@ -159,7 +154,7 @@ Public Class ClassSIA
 
                 client.EndConnect(asyncResult)
             Finally
-                successful.Close()
+                waitHandle.Close()
             End Try
             Dim stream As NetworkStream = client.GetStream()
             'Send Data request
@@ -176,9 +171,8 @@ Public Class ClassSIA
                 Dim HexaAns As String = Bytes2Hex(bytes, i)
                 WriteDebug("SAC: Receive Hex: " & HexaAns)
                 mAnswerHex = HexaAns
-                Dim s As String = Ascii(Replace(HexaAns, " ", ""))
-                WriteDebug("SAC: Receive Ascii: " & s)
-                Ans = s
+                Ans = Ascii(Replace(HexaAns, " ", ""))
+                WriteDebug("SAC: Receive Ascii: " & Ans)
             Finally
                 stream.Close()
             End Try
@@ -293,8 +287,8 @@ Public Class ClassSIA
     End Function
     Private Sub AC_Main()
         Try
-            Dim IPSia As System.Net.IPAddress = System.Net.IPAddress.Parse("0.0.0.0")
-            tcpAC = New TcpListener(IPSia, portAC)
+            Dim IPAC As System.Net.IPAddress = System.Net.IPAddress.Parse("0.0.0.0")
+            tcpAC = New TcpListener(IPAC, portAC)
             tcpAC.Start()
             ' Buffer for reading data
             Dim bytes As Byte() = New [Byte](1024) {}

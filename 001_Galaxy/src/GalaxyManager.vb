@@ -66,7 +66,7 @@ Public Class GalaxyManager
     Private WithEvents ObjSIA As ClassSIA
     Private myIP_Address As String
     Private myListeningPort As Long
-    Private Const myCommandPort As Long = 10005
+    Friend Const myCommandPort As Long = 10005
     Private myUserCode As String
     Private myTimeout As Long
     Private NextLoginDate As Date
@@ -204,7 +204,6 @@ Public Class GalaxyManager
         Dim St As String = ""
         Dim Result As String = ""
         St = SendFreeQuery("XZS501")
-        Result = ""
         If Mid(St, 1, 7) = "XZS501*" Then
             Result &= StrReverse(Binaire(Ascii2Hex(Mid(St, 8, 1))))
             Result &= StrReverse(Binaire(Ascii2Hex(Mid(St, 9, 1))))
@@ -221,7 +220,6 @@ Public Class GalaxyManager
         Dim St As String = ""
         Dim Result As String = ""
         St = SendFreeQuery("XZS502")
-        Result = ""
         If Mid(St, 1, 7) = "XZS502*" Then
             For i As Integer = 8 To Len(St)
                 Result &= StrReverse(Binaire(Ascii2Hex(Mid(St, i, 1))))
