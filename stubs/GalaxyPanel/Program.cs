@@ -17,7 +17,7 @@ namespace GalaxyPanel
     {
         const int Zones = 512, Groups = 8, Outputs = 32;
         const string Accepted = "8", Refused = "9", Account = "1234";
-        static readonly Encoding Bytes = Encoding.GetEncoding(28591); // one char a byte
+        static readonly Encoding Latin1 = Encoding.GetEncoding(28591); // one char a byte
         static readonly object Gate = new object();
         static readonly bool[] Omitted = new bool[Zones];
         static readonly int[] Physical = new int[Zones];
@@ -59,7 +59,7 @@ namespace GalaxyPanel
                         byte[] buffer = new byte[256];
                         int read = stream.Read(buffer, 0, buffer.Length);
                         int length = (buffer[0] & 0x3F) + 1;
-                        string command = read >= length + 2 && buffer[length + 1] == Check(buffer, length + 1) ? Bytes.GetString(buffer, 1, length) : "";
+                        string command = read >= length + 2 && buffer[length + 1] == Check(buffer, length + 1) ? Latin1.GetString(buffer, 1, length) : "";
                         string answer;
                         lock (Gate)
                         {
@@ -90,7 +90,7 @@ namespace GalaxyPanel
             if (command == "XTD")
             {
                 DateTime t = DateTime.Now;
-                return "XTD*" + Bytes.GetString(new[] { (byte)t.Hour, (byte)t.Minute, (byte)t.Day, (byte)t.Month, (byte)(t.Year >> 8), (byte)t.Year, (byte)t.Second });
+                return "XTD*" + Latin1.GetString(new[] { (byte)t.Hour, (byte)t.Minute, (byte)t.Day, (byte)t.Month, (byte)(t.Year >> 8), (byte)t.Year, (byte)t.Second });
             }
             if (command == "XZS501")
             {
@@ -236,7 +236,7 @@ namespace GalaxyPanel
         {
             byte[] frame = new byte[data.Length + 2];
             frame[0] = (byte)(0x40 | (data.Length - 1));
-            Bytes.GetBytes(data, 0, data.Length, frame, 1);
+            Latin1.GetBytes(data, 0, data.Length, frame, 1);
             frame[frame.Length - 1] = Check(frame, frame.Length - 1);
             return frame;
         }
