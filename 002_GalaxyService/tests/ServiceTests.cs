@@ -117,8 +117,9 @@ namespace GalaxyService.Tests
             Assert.Equal(new string('1', 32), panel.GetAllOutputsState());
 
             // A refused row stays dirty and is tried again.
-            long tries = Log().Split('\n').Count(l => l.Contains("ControlGroup(Set, 20) res=False"));
-            Assert.True(WaitFor(() => Log().Split('\n').Count(l => l.Contains("ControlGroup(Set, 20) res=False")) > tries));
+            Func<int> refusals = () => Log().Split('\n').Count(l => l.Contains("ControlGroup(Set, 20) res=False"));
+            int tries = refusals();
+            Assert.True(WaitFor(() => refusals() > tries));
             Assert.Equal(1L, Sync(refused)["Dirty"]);
             Execute("delete from ObjSync where ID = ?", refused);
         }
